@@ -537,8 +537,7 @@ CreateNewDBDest:
         If filelist.Length > 0 Then
             For i = 0 To filelist.Length - 1
                 Dim i1 As Integer = 0
-                Dim j As String() = Split(filelist(i), "\")
-                Dim pmsname As String = j(j.Length - 1)
+                Dim pmsname As String = Path.GetFileName(filelist(i))
                 Dim source As New System.IO.DirectoryInfo(fileDestination)
                 Dim files As System.IO.FileInfo() = source.GetFiles("*_" & pmsname)
                 Dim oldestFile As System.IO.FileInfo
