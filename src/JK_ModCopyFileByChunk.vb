@@ -23,31 +23,29 @@ Module JK_ModCopyFileByChunk
     Function JK_CheckBeforeBackup(ByVal BackupFolder As String, ByVal SourceFile As String, ByVal ChunkSize As Integer) As Boolean
         If Not File.Exists(SourceFile) Then Return False
         If ChunkSize <= 0 Then ChunkSize = 1048576
+        Dim sourceBuffer(ChunkSize - 1) As Byte
+        Dim backupBuffer(ChunkSize - 1) As Byte
         Dim source As New FileInfo(SourceFile)
         For Each subFolder In Directory.GetDirectories(BackupFolder)
             Dim backup As New FileInfo(Path.Combine(subFolder, source.Name))
-            If backup.Exists AndAlso backup.Length = source.Length AndAlso SameBytes(source.FullName, backup.FullName, ChunkSize) Then
-                Return True
+            If backup.Exists AndAlso backup.Length = source.Length Then
+                Dim same As Boolean = True
+                Using src As New FileStream(source.FullName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite),
+                      dest As New FileStream(backup.FullName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                    Dim count As Integer = src.Read(sourceBuffer, 0, ChunkSize)
+                    Do While same AndAlso count > 0
+                        ' A local file fills the buffer up to its end, so both reads give the same
+                        ' count while the lengths match.
+                        dest.Read(backupBuffer, 0, count)
+                        For i = 0 To count - 1
+                            If sourceBuffer(i) <> backupBuffer(i) Then same = False
+                        Next
+                        count = src.Read(sourceBuffer, 0, ChunkSize)
+                    Loop
+                End Using
+                If same Then Return True
             End If
         Next
         Return False
-    End Function
-    Private Function SameBytes(ByVal FirstFile As String, ByVal SecondFile As String, ByVal ChunkSize As Integer) As Boolean
-        Dim firstBuffer(ChunkSize - 1) As Byte
-        Dim secondBuffer(ChunkSize - 1) As Byte
-        Using first As New FileStream(FirstFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite),
-              second As New FileStream(SecondFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-            Dim count As Integer = first.Read(firstBuffer, 0, ChunkSize)
-            Do While count > 0
-                ' FileStream.Read on a local file fills the buffer up to the end of the file, so
-                ' both reads give the same count while the lengths match.
-                second.Read(secondBuffer, 0, count)
-                For i = 0 To count - 1
-                    If firstBuffer(i) <> secondBuffer(i) Then Return False
-                Next
-                count = first.Read(firstBuffer, 0, ChunkSize)
-            Loop
-        End Using
-        Return True
     End Function
 End Module
