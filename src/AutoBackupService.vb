@@ -21,21 +21,28 @@ Public Class AutoBackupService
     Dim nooffile As Integer = 10
     Dim t As New Timers.Timer
     Protected Overrides Sub OnStart(ByVal args() As String)
-        Try
-            ' The log folder is worked out here and must exist before the log name on the next
-            ' line is built.
-            PmsMainPathConfigure()
-            AutoBackupServiceLogFile = AutoBackupServiceLogPath & "AutoBackupServiceLogFile.txt"
-            If File.Exists(AutoBackupServiceLogFile) Then
-                ' An existing log is renamed with a ddMMyy_HHmmss prefix, so each service start
-                ' begins a new log.
-                File.Move(AutoBackupServiceLogFile, AutoBackupServiceLogPath & Format(Now, "ddMMyy_HHmmss") & "_AutoBackupServiceLogFile.txt")
-            End If
-            PmsAutoBackupConfigure()
-        Catch ex As Exception
-        End Try
-        ' Called outside the Try, so the timer starts even when the first backup attempt fails.
-        InitTimer()
+        ' The start runs on a pool thread, so OnStart returns within the service start timeout. It
+        ' holds the lock that TimerFired takes, so no tick overlaps the first pass.
+        ThreadPool.QueueUserWorkItem(
+            Sub(state)
+                SyncLock Me
+                    Try
+                        ' The log folder is worked out here and must exist before the log name on the next
+                        ' line is built.
+                        PmsMainPathConfigure()
+                        AutoBackupServiceLogFile = AutoBackupServiceLogPath & "AutoBackupServiceLogFile.txt"
+                        If File.Exists(AutoBackupServiceLogFile) Then
+                            ' An existing log is renamed with a ddMMyy_HHmmss prefix, so each service start
+                            ' begins a new log.
+                            File.Move(AutoBackupServiceLogFile, AutoBackupServiceLogPath & Format(Now, "ddMMyy_HHmmss") & "_AutoBackupServiceLogFile.txt")
+                        End If
+                        PmsAutoBackupConfigure()
+                    Catch ex As Exception
+                    End Try
+                    ' Called outside the Try, so the timer starts even when the first backup attempt fails.
+                    InitTimer()
+                End SyncLock
+            End Sub)
     End Sub
     Protected Overrides Sub OnStop()
         Try
@@ -44,11 +51,15 @@ Public Class AutoBackupService
 
     End Sub
     Private Sub TimerFired(ByVal sender As Object, ByVal e As Timers.ElapsedEventArgs)
+        ' A tick that comes while a pass still runs is skipped, so passes never overlap.
+        If Not Monitor.TryEnter(Me) Then Exit Sub
         Try
             PmsMainPathConfigure()
             PmsAutoBackupConfigure()
         Catch ex As Exception
 
+        Finally
+            Monitor.Exit(Me)
         End Try
     End Sub
     Sub PmsMainPathConfigure()
@@ -443,11 +454,12 @@ CreateNewDBDest:
 
                 ' All slots are taken, so this picks one subfolder of the backup folder whose
                 ' creation or modification date is earlier, skipping Download and Upload. It looks
-                ' at every subfolder, not only those of this database.
+                ' only at this database's folders: its name, or its name and "_".
                 For Each Folder In FSO.GetFolder(folderPath).SubFolders
                     If UCase(Folder.Type) = UCase("File Folder") And _
                        UCase(Folder.Name) <> UCase("Download") And _
-                       UCase(Folder.Name) <> UCase("Upload") Then
+                       UCase(Folder.Name) <> UCase("Upload") And _
+                       (UCase(Folder.Name) & "_").StartsWith(UCase(Mid(Dir(PMSDB), 1, Len(Dir(PMSDB)) - 6)) & "_") Then
                         If newestFolder Is Nothing Then
                             newestFolder = Folder
                         ElseIf newestFolder.DateCreated > Folder.DateCreated Or newestFolder.DateLastModified > Folder.DateLastModified Then
@@ -465,6 +477,9 @@ CreateNewDBDest:
 
                     ' delete
                     newestFolder.Delete(True)
+                    ' A folder that cannot be deleted, e.g. with a locked file inside, ends the
+                    ' search: its error is logged below and nothing is copied.
+                    If FSO.FolderExists(folderPath & newestFolder.Name) Then GoTo LogCheckRealTimeError
                     newestFolder = Nothing
                     ' After deleting the chosen folder the slot search starts again from the top,
                     ' so one folder is freed per pass.
@@ -479,6 +494,7 @@ CreateNewDBDest:
         Call MkDir(NameOnly)
         JK_ModCopyFileByChunk.CopyFileByChunk(PMSDB, NameOnly & "\" & Dir(PMSDB), 0)
         Application.DoEvents()
+LogCheckRealTimeError:
         If Err.Description <> "" Then
             If Err.Description <> "Resume without error." Then
                 WriteToTextFile(AutoBackupServiceLogFile, Format(Now, "dd/MM/yyyy hh:mm:ss tt") & " Error:CheckRealTime:" & Err.Description.ToString, 1)
@@ -681,6 +697,7 @@ errotherfile:
             Else
                 skey = "SOFTWARE\" & RegKeyname
             End If
+            oShell?.Close()
             oShell = Registry.LocalMachine.OpenSubKey(skey, False)
             retval = GetSubkeyjk(oShell)
         End If
@@ -724,6 +741,7 @@ err_RegKey:
 
             'Recurse though the function now we have a new key
             GetSubkeyjk(newShell, retval)
+            newShell.Close()
 
         Else
 

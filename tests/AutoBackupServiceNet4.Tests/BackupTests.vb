@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Threading
 Imports Xunit
 
 Public Class BackupTests
@@ -20,12 +21,32 @@ Public Class BackupTests
         Pass()
         Assert.Equal("second", File.ReadAllText(Path.Combine(backup, "pms1_01", "pms1.accdb")))
 
+        ' Another database's folder in the same backup folder is older still, and stays.
+        Directory.CreateDirectory(Path.Combine(backup, "pms2"))
+        Directory.SetLastWriteTime(Path.Combine(backup, "pms2"), New Date(1990, 1, 1))
         Directory.SetLastWriteTime(Path.Combine(backup, "pms1"), New Date(2000, 1, 1))
         File.WriteAllText(database, "third")
         Pass()
-        Assert.Equal(2, Directory.GetDirectories(backup).Length)
+        Assert.Equal(3, Directory.GetDirectories(backup).Length)
+        Assert.True(Directory.Exists(Path.Combine(backup, "pms2")))
         Assert.Equal("third", File.ReadAllText(Path.Combine(backup, "pms1", "pms1.accdb")))
         Assert.Equal("second", File.ReadAllText(Path.Combine(backup, "pms1_01", "pms1.accdb")))
+
+        ' An older slot that cannot be deleted, with a locked file inside, ends the pass.
+        Dim locked As String = Path.Combine(backup, "pms1_01", "pms1.accdb")
+        Directory.SetLastWriteTime(Path.Combine(backup, "pms1_01"), New Date(2000, 1, 1))
+        File.WriteAllText(database, "fourth")
+        RunTool("chattr", "+i " & locked)
+        Try
+            Dim lockedPass As New Thread(AddressOf Pass) With {.IsBackground = True}
+            lockedPass.Start()
+            Assert.True(lockedPass.Join(10000))
+        Finally
+            RunTool("chattr", "-i " & locked)
+        End Try
+        Assert.Equal("second", File.ReadAllText(locked))
+        Assert.Equal("third", File.ReadAllText(Path.Combine(backup, "pms1", "pms1.accdb")))
+        Assert.Contains("Error:CheckRealTime:Directory not empty", Log())
     End Sub
 
     <Fact>

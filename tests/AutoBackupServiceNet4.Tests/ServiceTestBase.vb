@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Reflection
+Imports System.Threading
 Imports Xunit
 
 ' The tests share the install folder, its settings file and the log, so they run one at a time.
@@ -48,6 +49,21 @@ Public MustInherit Class ServiceTestBase
         Service.PmsMainPathConfigure()
         Service.PmsAutoBackupConfigure()
     End Sub
+
+    ''' <summary>Runs a tool of the machine, such as mkfifo or chattr, and waits for it.</summary>
+    Protected Shared Sub RunTool(ByVal tool As String, ByVal arguments As String)
+        Process.Start(tool, arguments).WaitForExit()
+    End Sub
+
+    ''' <summary>
+    ''' Writes a named pipe made in place of a database once a copy of it has made the folder
+    ''' slot; False when no copy got that far. Until then the copy waits, as a large one does.
+    ''' </summary>
+    Protected Shared Function Release(ByVal pipe As String, ByVal slot As String, ByVal content As String) As Boolean
+        If Not SpinWait.SpinUntil(Function() Directory.Exists(slot), 10000) Then Return False
+        File.WriteAllText(pipe, content)
+        Return True
+    End Function
 
     ''' <summary>A settings line: interval 60 minutes, so no tick comes during the tests.</summary>
     Protected Shared Function Line(ByVal database As String, ByVal copies As Integer, ByVal backup As String, Optional ByVal allowed As String = "TRUE") As String

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Threading
 Imports Microsoft.Win32
 Imports Xunit
 
@@ -7,12 +8,19 @@ Public Class ServiceTests
 
     <Fact>
     Sub OnStartRenamesTheOldLogBacksUpAndStartsTheTimer()
-        File.WriteAllText(Path.Combine(Scratch, "pms1.accdb"), "db")
+        RunTool("mkfifo", Path.Combine(Scratch, "pms1.accdb"))
         File.WriteAllText(SettingsFile, Line(Scratch & "/pms1", 3, Scratch & "/backup"))
         Directory.CreateDirectory(LogFolder)
         File.WriteAllText(Path.Combine(LogFolder, "AutoBackupServiceLogFile.txt"), "earlier run")
 
-        CallHidden("OnStart", New Object() {New String() {}})
+        ' OnStart returns while the first pass still copies the database.
+        Dim start As New Thread(Sub() CallHidden("OnStart", New Object() {New String() {}}))
+        start.Start()
+        Dim returned As Boolean = start.Join(10000)
+        Assert.True(Release(Path.Combine(Scratch, "pms1.accdb"), Path.Combine(Scratch, "backup", "pms1"), "db"))
+        Assert.True(returned)
+        SyncLock Service
+        End SyncLock
 
         Assert.Equal("db", File.ReadAllText(Path.Combine(Scratch, "backup", "pms1", "pms1.accdb")))
         Dim renamed As String = Assert.Single(Directory.GetFiles(LogFolder, "??????_??????_AutoBackupServiceLogFile.txt"))
@@ -81,6 +89,21 @@ Public Class ServiceTests
         CallHidden("TimerFired", Nothing, Nothing)
         Assert.Equal(300000, Timer.Interval)
         Assert.True(Timer.Enabled)
+
+        ' A tick that comes while a pass still copies is skipped.
+        File.Delete(Path.Combine(Scratch, "pms1.accdb"))
+        RunTool("mkfifo", Path.Combine(Scratch, "pms1.accdb"))
+        Dim first As New Thread(Sub() CallHidden("TimerFired", Nothing, Nothing))
+        first.Start()
+        Assert.True(SpinWait.SpinUntil(Function() Directory.Exists(Path.Combine(Scratch, "backup", "pms1_01")), 10000))
+        Dim second As New Thread(Sub() CallHidden("TimerFired", Nothing, Nothing))
+        second.Start()
+        Dim skipped As Boolean = second.Join(5000)
+        Release(Path.Combine(Scratch, "pms1.accdb"), Path.Combine(Scratch, "backup", "pms1_01"), "copied")
+        first.Join()
+        Assert.True(skipped)
+        Assert.Equal("copied", File.ReadAllText(Path.Combine(Scratch, "backup", "pms1_01", "pms1.accdb")))
+        Assert.False(Directory.Exists(Path.Combine(Scratch, "backup", "pms1_02")))
     End Sub
 
     <Fact>
