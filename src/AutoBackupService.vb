@@ -330,7 +330,7 @@ errcheckfile:
         Dim i As Integer
 
         Dim Folder As IWshRuntimeLibrary.Folder
-        Dim newestFolder As IWshRuntimeLibrary.Folder
+        Dim oldestFolder As IWshRuntimeLibrary.Folder
 
         ' Every failing statement below is skipped rather than raised, so a failed MkDir or copy
         ' still reaches the error log check at the end.
@@ -460,27 +460,27 @@ CreateNewDBDest:
                        UCase(Folder.Name) <> UCase("Download") And _
                        UCase(Folder.Name) <> UCase("Upload") And _
                        (UCase(Folder.Name) & "_").StartsWith(UCase(Mid(Dir(PMSDB), 1, Len(Dir(PMSDB)) - 6)) & "_") Then
-                        If newestFolder Is Nothing Then
-                            newestFolder = Folder
-                        ElseIf newestFolder.DateCreated > Folder.DateCreated Or newestFolder.DateLastModified > Folder.DateLastModified Then
-                            newestFolder = Folder
+                        If oldestFolder Is Nothing Then
+                            oldestFolder = Folder
+                        ElseIf oldestFolder.DateCreated > Folder.DateCreated Or oldestFolder.DateLastModified > Folder.DateLastModified Then
+                            oldestFolder = Folder
                         End If
                     End If
 
                 Next Folder
 
-                If newestFolder Is Nothing Then
+                If oldestFolder Is Nothing Then
 
                     'No Folders exist
 
                 Else
 
                     ' delete
-                    newestFolder.Delete(True)
+                    oldestFolder.Delete(True)
                     ' A folder that cannot be deleted, e.g. with a locked file inside, ends the
                     ' search: its error is logged below and nothing is copied.
-                    If FSO.FolderExists(folderPath & newestFolder.Name) Then GoTo LogCheckRealTimeError
-                    newestFolder = Nothing
+                    If FSO.FolderExists(folderPath & oldestFolder.Name) Then GoTo LogCheckRealTimeError
+                    oldestFolder = Nothing
                     ' After deleting the chosen folder the slot search starts again from the top,
                     ' so one folder is freed per pass.
                     GoTo CreateNewDBDest
@@ -671,7 +671,7 @@ errotherfile:
     Function JK_ReadPmswPath(Optional ByVal RegKeyname As String = "RegistrySetValueForMyOperator", Optional ByVal info As String = "") As String
         On Error GoTo err_RegKey
         Dim skey As String = ""
-        Dim oShell As Microsoft.Win32.RegistryKey
+        Dim key As Microsoft.Win32.RegistryKey
         Dim retval As String
 
         If RegKeyname = "" Then
@@ -687,8 +687,8 @@ errotherfile:
                 skey = "SOFTWARE\" & RegKeyname & "\" & info.Trim
             End If
         End If
-        oShell = Registry.LocalMachine.OpenSubKey(skey, False)
-        retval = GetSubkeyjk(oShell)
+        key = Registry.LocalMachine.OpenSubKey(skey, False)
+        retval = GetSubkeyjk(key)
 
         ' If the key with info yields nothing, the key without info is tried.
         If retval = "" Then
@@ -697,15 +697,15 @@ errotherfile:
             Else
                 skey = "SOFTWARE\" & RegKeyname
             End If
-            oShell?.Close()
-            oShell = Registry.LocalMachine.OpenSubKey(skey, False)
-            retval = GetSubkeyjk(oShell)
+            key?.Close()
+            key = Registry.LocalMachine.OpenSubKey(skey, False)
+            retval = GetSubkeyjk(key)
         End If
 
 
         JK_ReadPmswPath = retval
 
-        oShell.Close()
+        key.Close()
 
         JK_ReadPmswPath = JK_ReadPmswPath.Substring(0, JK_ReadPmswPath.LastIndexOf("\"))
 
@@ -718,11 +718,11 @@ err_RegKey:
     ''' retval is passed ByRef and grows by one subkey name per level, depth first through index 0
     ''' only.
     ''' </summary>
-    Function GetSubkeyjk(ByVal oShell As Microsoft.Win32.RegistryKey, Optional ByRef retval As String = Nothing) As String
+    Function GetSubkeyjk(ByVal key As Microsoft.Win32.RegistryKey, Optional ByRef retval As String = Nothing) As String
         Dim regKeys() As String
 
         'Get the names of all the subkeys for the current key
-        regKeys = oShell.GetSubKeyNames
+        regKeys = key.GetSubKeyNames
 
         If regKeys.Length > 0 Then
 
@@ -735,13 +735,13 @@ err_RegKey:
 
             'Obtain the key for the current subkey
             Dim SubKeyName As String
-            Dim newShell As Microsoft.Win32.RegistryKey
+            Dim childKey As Microsoft.Win32.RegistryKey
             SubKeyName = regKeys(0)
-            newShell = oShell.OpenSubKey(SubKeyName)
+            childKey = key.OpenSubKey(SubKeyName)
 
             'Recurse though the function now we have a new key
-            GetSubkeyjk(newShell, retval)
-            newShell.Close()
+            GetSubkeyjk(childKey, retval)
+            childKey.Close()
 
         Else
 
