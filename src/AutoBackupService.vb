@@ -1,9 +1,5 @@
 Imports System.ServiceProcess
-Imports System.Data.OleDb
-Imports System.Configuration
-Imports System.ServiceProcess.ServiceController
 Imports Microsoft.Win32
-Imports System.Runtime.InteropServices.Marshal
 Imports System.IO
 Imports System.Threading
 Imports System.Windows.Forms
@@ -295,7 +291,6 @@ Public Class AutoBackupService
         Dim oldestFile As System.IO.FileInfo
         If files.Length > 0 Then
             Array.Sort(files, New ClsCompareInfoAscending())
-            Dim i As Integer = 0
             oldestFile = files(0)
             ' Only one file is removed per run, and only when the count equals nooffile exactly.
             ' Files are matched by "*_" plus the database name.
@@ -350,14 +345,6 @@ errcheckfile:
 
         Dim TotalDest As Integer
         Dim thisMonthDest As Integer
-
-        Dim WSHNETOBJ As IWshRuntimeLibrary.WshNetwork
-
-        WSHNETOBJ = New IWshRuntimeLibrary.WshNetwork
-
-        Dim ComputerName As String
-
-        ComputerName = WSHNETOBJ.ComputerName
 
         CheckRealTime = False
 
@@ -552,14 +539,12 @@ LogCheckRealTimeError:
 
         If filelist.Length > 0 Then
             For i = 0 To filelist.Length - 1
-                Dim i1 As Integer = 0
                 Dim pmsname As String = Path.GetFileName(filelist(i))
                 Dim source As New System.IO.DirectoryInfo(fileDestination)
                 Dim files As System.IO.FileInfo() = source.GetFiles("*_" & pmsname)
                 Dim oldestFile As System.IO.FileInfo
                 If files.Length > 0 Then
                     Array.Sort(files, New ClsCompareInfoAscending())
-                    Dim x As Integer = 0
                     oldestFile = files(0)
                     If files.Length = nooffile Then
                         System.IO.File.Delete(oldestFile.FullName)
@@ -597,8 +582,6 @@ errotherfile:
             If filelist.Contains(",") Then
                 Dim a As String() = Split(filelist, ",")
                 For i = 0 To a.Length - 1
-                    Dim i1 As Integer = 0
-
                     WriteToTextFile(AutoBackupServiceLogFile, Format(Now, "dd/MM/yyyy hh:mm:ss tt") & " " & a(i) & ":File Copy Start.", 1)
                     File.Copy(folderPath & a(i), destinationFolder & a(i))
                     Application.DoEvents()

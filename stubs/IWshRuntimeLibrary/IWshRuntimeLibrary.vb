@@ -54,11 +54,3 @@ Public Class Folder
         info.Delete(True)
     End Sub
 End Class
-
-Public Class WshNetwork
-    Public ReadOnly Property ComputerName As String
-        Get
-            Return Environment.MachineName
-        End Get
-    End Property
-End Class
