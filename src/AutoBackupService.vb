@@ -130,9 +130,7 @@ Public Class AutoBackupService
                 Dim pmsStringAutoBackup() As String = ReadAllLinesTextFile(AutoBackupServiceLocationFilePath & "AutoBackupServiceLocation.txt")
                 WriteToTextFile(AutoBackupServiceLogFile, "-----------" & Format(Now, "dd/MM/yyyy hh:mm:ss tt") & ":PMS Auto Backup Start-----------", 1)
                 For i = 0 To pmsStringAutoBackup.Length - 1
-                    Dim PmsAutoBackupStr As String = ""
-                    PmsAutoBackupStr = pmsStringAutoBackup(i)
-                    PmsAutoBackupInit(PmsAutoBackupStr, i)
+                    PmsAutoBackupInit(pmsStringAutoBackup(i), i)
                 Next
                 WriteToTextFile(AutoBackupServiceLogFile, "-----------" & Format(Now, "dd/MM/yyyy hh:mm:ss tt") & ":PMS Auto Backup End-----------", 1)
             ElseIf nooflinecurrent = 1 Then
@@ -308,7 +306,7 @@ Public Class AutoBackupService
 errcheckfile:
         If Err.Description <> "" Then
             If Err.Description <> "Resume without error." Then
-                WriteToTextFile(AutoBackupServiceLogFile, Format(Now, "dd/MM/yyyy hh:mm:ss tt") & " Error:PmsAutoBackupProcess:" & Err.Description.ToString, 1)
+                WriteToTextFile(AutoBackupServiceLogFile, Format(Now, "dd/MM/yyyy hh:mm:ss tt") & " Error:PmsAutoBackupProcess:" & Err.Description, 1)
             End If
         End If
         ' Reaching the label without an error makes Resume Next raise "Resume without error.",
@@ -399,7 +397,7 @@ CreateNewDBDest:
             ' TO GET NUMBER AND CHECK IF ANY CONSEQUENCY NEW FOLDER IS AVAILABLE
             i = 1
 
-            TotalDest = Val(RKTotalFileIn)
+            TotalDest = RKTotalFileIn
 
             If TotalDest = 0 Then
                 TotalDest = 1
@@ -484,7 +482,7 @@ CreateNewDBDest:
 LogCheckRealTimeError:
         If Err.Description <> "" Then
             If Err.Description <> "Resume without error." Then
-                WriteToTextFile(AutoBackupServiceLogFile, Format(Now, "dd/MM/yyyy hh:mm:ss tt") & " Error:CheckRealTime:" & Err.Description.ToString, 1)
+                WriteToTextFile(AutoBackupServiceLogFile, Format(Now, "dd/MM/yyyy hh:mm:ss tt") & " Error:CheckRealTime:" & Err.Description, 1)
             End If
         End If
     End Function
@@ -560,7 +558,7 @@ LogCheckRealTimeError:
             Next
         End If
 errotherfile:
-        WriteToTextFile(AutoBackupServiceLogFile, Format(Now, "dd/MM/yyyy hh:mm:ss tt") & " Error:" & Err.Description.ToString, 1)
+        WriteToTextFile(AutoBackupServiceLogFile, Format(Now, "dd/MM/yyyy hh:mm:ss tt") & " Error:" & Err.Description, 1)
         Resume Next
     End Sub
     Sub PmsAutoBackup_Old() 'FULL Backup
@@ -590,7 +588,7 @@ errotherfile:
             End If
         End If
 errotherfile:
-        WriteToTextFile(AutoBackupServiceLogFile, Format(Now, "dd/MM/yyyy hh:mm:ss tt") & " Error:" & Err.Description.ToString, 1)
+        WriteToTextFile(AutoBackupServiceLogFile, Format(Now, "dd/MM/yyyy hh:mm:ss tt") & " Error:" & Err.Description, 1)
         Resume Next
     End Sub
     Shared Function ReadTextFile(ByVal Filename As String) As String
@@ -605,14 +603,13 @@ errotherfile:
         Return b
     End Function
     Shared Function ReadAllLinesTextFile(ByVal Filename As String) As String()
-        Dim a As String() = IO.File.ReadAllLines(Filename)
-        Return a
+        Return IO.File.ReadAllLines(Filename)
     End Function
     Shared Function ReturNoOfLine(ByVal Filename As String) As Integer
         Dim numline As Integer = 0
         Try
             ' A missing or unreadable file counts as 0 lines.
-            numline = Val(IO.File.ReadAllLines(Filename).Length.ToString)
+            numline = IO.File.ReadAllLines(Filename).Length
         Catch ex As Exception
             numline = 0
         End Try
