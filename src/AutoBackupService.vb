@@ -41,10 +41,6 @@ Public Class AutoBackupService
             End Sub)
     End Sub
     Protected Overrides Sub OnStop()
-        Try
-        Catch ex As Exception
-        End Try
-
     End Sub
     Private Sub TimerFired(ByVal sender As Object, ByVal e As Timers.ElapsedEventArgs)
         ' A tick that comes while a pass still runs is skipped, so passes never overlap.
@@ -111,8 +107,6 @@ Public Class AutoBackupService
     Sub PmsAutoBackupConfigure()
         Try
             AutoBackupServiceLogFile = AutoBackupServiceLogPath & "AutoBackupServiceLogFile.txt"
-            If File.Exists(AutoBackupServiceLogFile) Then
-            End If
             ' A missing settings file is logged, the timer is restarted, and nothing is copied.
             If Not File.Exists(AutoBackupServiceLocationFilePath & "AutoBackupServiceLocation.txt") Then
                 WriteToTextFile(AutoBackupServiceLogFile, "                                                    ", 1)
@@ -241,9 +235,6 @@ Public Class AutoBackupService
             ' appended below.
             If aDestinationLocation = "" Then
                 aDestinationLocation = pmspath
-            Else
-                If Not Directory.Exists(aDestinationLocation) Then
-                End If
             End If
             If aDestinationBackupLocation = "" Then
                 aDestinationBackupLocation = pmspath
